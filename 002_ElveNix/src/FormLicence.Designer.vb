@@ -1,0 +1,12 @@
+Partial Class FormLicence
+    Inherits Form
+
+    Private _txtKey As TextBox
+    Private _btnActivate As Button
+    Private _btnTrial As Button
+    Private _btnFind As Button
+    Private _lblStatus As Label
+    Private _lblSpinner As Label
+    Private _pnlMain As Panel
+
+End Class
