@@ -177,25 +177,24 @@ namespace ElveNix.Updater
             if (data == null) return false;
             try
             {
-                // The first 32 bytes become X and the next 32 become Y, each big-endian as ECPoint
-                // expects.
-                byte[] x = new byte[32], y = new byte[32];
-                Buffer.BlockCopy(publicXY, 0, x, 0, 32);
-                Buffer.BlockCopy(publicXY, 32, y, 0, 32);
-                var p = new ECParameters
-                {
-                    Curve = ECCurve.NamedCurves.nistP256,
-                    Q = new ECPoint { X = x, Y = y },
-                };
-                // ECDsa.VerifyData hashes data with SHA-256 itself, so the caller passes the
-                // message rather than a digest.
-                using (var ec = ECDsa.Create(p))
-                    return ec.VerifyData(data, signature, HashAlgorithmName.SHA256);
+                // The first 32 bytes become X and the next 32 become Y, each big-endian. Mono has
+                // no ECDsa, so BouncyCastle checks the point and the signature.
+                var c = Org.BouncyCastle.Asn1.Nist.NistNamedCurves.GetByName("P-256");
+                var q = c.Curve.ValidatePoint(new Org.BouncyCastle.Math.BigInteger(1, publicXY, 0, 32),
+                                              new Org.BouncyCastle.Math.BigInteger(1, publicXY, 32, 32));
+                var ec = new Org.BouncyCastle.Crypto.Signers.ECDsaSigner();
+                ec.Init(false, new Org.BouncyCastle.Crypto.Parameters.ECPublicKeyParameters(q,
+                    new Org.BouncyCastle.Crypto.Parameters.ECDomainParameters(c.Curve, c.G, c.N, c.H)));
+                // The signature is over the SHA-256 of data, so the caller passes the message.
+                using (var h = SHA256.Create())
+                    return ec.VerifySignature(h.ComputeHash(data),
+                        new Org.BouncyCastle.Math.BigInteger(1, signature, 0, 32),
+                        new Org.BouncyCastle.Math.BigInteger(1, signature, 32, 32));
             }
-            catch (CryptographicException)
+            catch (ArgumentException)
             {
-                // A point that is not on the curve makes ECDsa.Create throw, and that counts as a
-                // failed verification.
+                // A point that is not on the curve throws, and that counts as a failed
+                // verification.
                 return false;
             }
         }

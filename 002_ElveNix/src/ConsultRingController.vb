@@ -6,7 +6,7 @@ Imports System.Security.Cryptography.X509Certificates
 Imports System.Text
 Imports System.Text.Json
 
-Public NotInheritable Class ConsultRingController
+Partial Public NotInheritable Class ConsultRingController
     Implements IDisposable
 
     Private Const POLL_FIRST_MS As Integer = 1500
@@ -141,13 +141,10 @@ Public NotInheritable Class ConsultRingController
     End Sub
 
     Private Function NewHttpClient() As HttpClient
-        Dim handler = New SocketsHttpHandler() With {
+        Dim handler = New HttpClientHandler() With {
             .UseProxy = False,
-            .ConnectTimeout = TimeSpan.FromSeconds(4),
-            .PooledConnectionLifetime = TimeSpan.FromMinutes(10)
+            .ServerCertificateCustomValidationCallback = AddressOf CheckCertificate
         }
-        handler.SslOptions.RemoteCertificateValidationCallback =
-            AddressOf CheckCertificate
         Return New HttpClient(handler) With {
             .Timeout = TimeSpan.FromSeconds(8)
         }
@@ -173,7 +170,7 @@ Public NotInheritable Class ConsultRingController
                        OrElse (b(0) = 192 AndAlso b(1) = 168)
             End If
 
-            Return ip.IsIPv6LinkLocal OrElse ip.IsIPv6UniqueLocal
+            Return ip.IsIPv6LinkLocal OrElse (ip.GetAddressBytes()(0) And &HFE) = &HFC
         End If
 
         If Not host.Contains(".") Then Return True

@@ -89,7 +89,7 @@ Public Class FormLicence
         _txtKey.Font      = New Font("Consolas", 14, FontStyle.Bold)
         _txtKey.CharacterCasing = CharacterCasing.Upper
         _txtKey.MaxLength = 19  ' 4+1+4+1+4+1+4
-        _txtKey.PlaceholderText = "ELVENIX-XXXX-XXXX-XXXX"
+        Call New ToolTip().SetToolTip(_txtKey, "ELVENIX-XXXX-XXXX-XXXX")
         _txtKey.BackColor = Color.White
         _txtKey.ForeColor = _brandDark
         ' KeyPress filters characters before they land, and TextChanged then reformats whatever

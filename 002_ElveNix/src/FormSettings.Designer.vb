@@ -136,7 +136,7 @@ Partial Public Class FormSettings
         ' The licence server lists the stations at the other ends of the site links.
         ' Show them as information only - there is nothing for staff to type.
         Dim fromServer As String = If(LicenceToken.Load()?.Peers, "")
-        Dim serverStations As Integer = fromServer.Split(","c, StringSplitOptions.RemoveEmptyEntries).Length
+        Dim serverStations As Integer = fromServer.Split({","c}, StringSplitOptions.RemoveEmptyEntries).Length
         tp.Controls.Add(New System.Windows.Forms.Label() With {
             .Text = If(serverStations = 0,
                        "The licence server lists no stations at other sites yet.",

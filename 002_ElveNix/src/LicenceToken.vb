@@ -69,14 +69,16 @@ Public Class LicenceToken
                 Return result
             End If
 
-            Using dsa As ECDsa = ECDsa.Create()
-                dsa.ImportFromPem(FeaturePublicKeyPem)
-                Dim data = Encoding.UTF8.GetBytes(FeatureClaims)
-                Dim sig = Convert.FromBase64String(FeatureSignature)
-                If Not dsa.VerifyData(data, sig, HashAlgorithmName.SHA256) Then
-                    Return result
-                End If
-            End Using
+            ' Mono has no ECDsa, so BouncyCastle checks the P-256 signature (R||S) against the key.
+            Dim pem = FeaturePublicKeyPem.Replace("-----BEGIN PUBLIC KEY-----", "").Replace("-----END PUBLIC KEY-----", "")
+            Dim dsa As New Org.BouncyCastle.Crypto.Signers.ECDsaSigner()
+            dsa.Init(False, Org.BouncyCastle.Security.PublicKeyFactory.CreateKey(Convert.FromBase64String(pem)))
+            Dim data = Encoding.UTF8.GetBytes(FeatureClaims)
+            Dim sig = Convert.FromBase64String(FeatureSignature)
+            If sig.Length <> 64 OrElse Not dsa.VerifySignature(SHA256.Create().ComputeHash(data),
+                    New Org.BouncyCastle.Math.BigInteger(1, sig, 0, 32), New Org.BouncyCastle.Math.BigInteger(1, sig, 32, 32)) Then
+                Return result
+            End If
 
             ' Claim format: ELVENIX-FEATURES-1|<Key>|<ExpiresUtcIso8601>|<feat1,feat2,...>
             Dim parts = FeatureClaims.Split("|"c)

@@ -295,7 +295,7 @@ Public Class NetworkManager
                         .SenderID = senderID,
                         .Location = parts(2).Trim(),
                         .RequestID = parts(3).Trim(),
-                        .Targets = parts(4).Split(","c, StringSplitOptions.RemoveEmptyEntries).
+                        .Targets = parts(4).Split({","c}, StringSplitOptions.RemoveEmptyEntries).
                                    Select(Function(t) t.Trim()).ToArray(),
                         .Message = If(parts.Length > 5, parts(5).Trim(), "")
                     })
@@ -414,9 +414,9 @@ Public Class NetworkManager
     '--- Lines to set the peers discovered from the ElveNix Server. ---
     Public Sub SetServerPeers(ByVal csv As String)
         '--- Excludes this machine's own network addresses. ---
-        Dim own As New HashSet(Of String)(LocalAddressList().Split(","c, StringSplitOptions.RemoveEmptyEntries))
+        Dim own As New HashSet(Of String)(LocalAddressList().Split({","c}, StringSplitOptions.RemoveEmptyEntries))
         Dim peers As New List(Of Net.IPAddress)()
-        For Each raw In (If(csv, "")).Split(","c, StringSplitOptions.RemoveEmptyEntries)
+        For Each raw In (If(csv, "")).Split({","c}, StringSplitOptions.RemoveEmptyEntries)
             Dim ip As Net.IPAddress = Nothing
             If Net.IPAddress.TryParse(raw.Trim(), ip) AndAlso ip.AddressFamily = Net.Sockets.AddressFamily.InterNetwork AndAlso
                Not own.Contains(ip.ToString()) AndAlso Not peers.Contains(ip) Then peers.Add(ip)

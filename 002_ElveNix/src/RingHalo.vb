@@ -124,8 +124,41 @@ Friend NotInheritable Class RingHalo
             ' The first call puts the window into the topmost band. The second inserts it right
             ' after the globe, which places it directly beneath. Neither call resizes, moves or
             ' activates anything, and owned windows keep their order.
-            SetWindowPos(Handle, HWND_TOPMOST, 0, 0, 0, 0, SWP_NOSIZE Or SWP_NOMOVE Or SWP_NOACTIVATE Or SWP_NOOWNERZORDER)
-            SetWindowPos(Handle, globe.Handle, 0, 0, 0, 0, SWP_NOSIZE Or SWP_NOMOVE Or SWP_NOACTIVATE Or SWP_NOOWNERZORDER)
+            Try
+                SetWindowPos(Handle, HWND_TOPMOST, 0, 0, 0, 0, SWP_NOSIZE Or SWP_NOMOVE Or SWP_NOACTIVATE Or SWP_NOOWNERZORDER)
+                SetWindowPos(Handle, globe.Handle, 0, 0, 0, 0, SWP_NOSIZE Or SWP_NOMOVE Or SWP_NOACTIVATE Or SWP_NOOWNERZORDER)
+            Catch ex As DllNotFoundException
+                ' No user32 (Mono on Linux): the window stays in the topmost band.
+                TopMost = True
+            End Try
         End If
+    End Sub
+
+    ''' <summary>Shows <paramref name="bmp"/> with its top-left corner at <paramref name="location"/>
+    ''' on screen, at <paramref name="alpha"/> (0..255) over the bitmap's own per-pixel alpha.</summary>
+    Public Sub Present(bmp As Bitmap, location As Point, alpha As Byte)
+        Bounds = New Rectangle(location, bmp.Size)
+        If Not Visible Then Show()
+        Try
+            Dim screenDc As IntPtr = GetDC(IntPtr.Zero)
+            Dim memDc As IntPtr = CreateCompatibleDC(screenDc)
+            Dim hBmp As IntPtr = bmp.GetHbitmap(Color.FromArgb(0))
+            Dim old As IntPtr = SelectObject(memDc, hBmp)
+            Dim pos As New NPoint With {.X = location.X, .Y = location.Y}
+            Dim size As New NSize With {.Cx = bmp.Width, .Cy = bmp.Height}
+            Dim src As New NPoint
+            Dim blend As New BlendFunction With {.SourceConstantAlpha = alpha, .AlphaFormat = AC_SRC_ALPHA}
+            UpdateLayeredWindow(Handle, screenDc, pos, size, memDc, src, 0, blend, ULW_ALPHA)
+            SelectObject(memDc, old)
+            DeleteObject(hBmp)
+            DeleteDC(memDc)
+            ReleaseDC(IntPtr.Zero, screenDc)
+        Catch ex As DllNotFoundException
+            ' No user32 (Mono on Linux): the bitmap becomes the background, at that opacity.
+            Dim earlier As Image = BackgroundImage
+            BackgroundImage = New Bitmap(bmp)
+            If earlier IsNot Nothing Then earlier.Dispose()
+            Opacity = alpha / 255.0
+        End Try
     End Sub
 End Class

@@ -73,7 +73,7 @@ Public Class FormAlert
           CharSet:=System.Runtime.InteropServices.CharSet.Unicode)>
     Private Shared Function mciSendString(lpstrCommand As System.String,
                                           lpstrReturnString As System.Text.StringBuilder,
-                                          uReturnLength As System.UInteger,
+                                          uReturnLength As UInteger,
                                           hwndCallback As System.IntPtr) As System.Int32
     End Function
 
