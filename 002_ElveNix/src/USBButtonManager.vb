@@ -6,6 +6,8 @@ Public Class USBButtonManager
     Public Event ButtonPressed As EventHandler(Of String)
 
     Private ReadOnly _poll As New Timer() With {.Interval = 200}
+    ''' <summary>The connected buttons, listed once a poll, so reading them costs no device I/O.</summary>
+    Private _paths As String() = PanicButtonDevice.Connected()
 
     Public Sub New()
         AddHandler _poll.Tick, AddressOf OnPoll
@@ -14,7 +16,7 @@ Public Class USBButtonManager
 
     Public ReadOnly Property ButtonPaths As String()
         Get
-            Return PanicButtonDevice.Connected()
+            Return _paths
         End Get
     End Property
 
@@ -31,7 +33,8 @@ Public Class USBButtonManager
     End Sub
 
     Private Sub OnPoll(sender As Object, e As EventArgs)
-        For Each p In ButtonPaths
+        _paths = PanicButtonDevice.Connected()
+        For Each p In _paths
             If PanicButtonDevice.TakePress(p) Then RaiseEvent ButtonPressed(Me, p)
         Next
     End Sub
