@@ -157,8 +157,14 @@ Public Class NetworkManager
                 Dim flags As SocketFlags = SocketFlags.None
                 Dim ipInfo As IPPacketInformation
                 '--- Receive with control info so the datagram's interface can be identified. ---
-                Dim bytesRead = client.Client.ReceiveMessageFrom(buffer, 0, buffer.Length, flags,
+                Dim bytesRead As Integer
+                Try
+                    bytesRead = client.Client.ReceiveMessageFrom(buffer, 0, buffer.Length, flags,
                                                                  remoteEP, ipInfo)
+                Catch ex As NotImplementedException
+                    '--- Where the runtime lacks control info, receive plainly; the interface stays unknown (0). ---
+                    bytesRead = client.Client.ReceiveFrom(buffer, remoteEP)
+                End Try
                 Dim fromIP = DirectCast(remoteEP, IPEndPoint).Address
                 '--- Lines for the VPN guard: drop datagrams arriving over the VPN tunnel unless allowed. ---
                 If Not _allowVpn AndAlso Not IsFromLocalNetwork(fromIP, ipInfo.Interface) Then Continue While
