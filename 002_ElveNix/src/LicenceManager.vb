@@ -6,10 +6,12 @@ Imports System.Text.Json
 Public Class LicenceManager
 
     ' ── Endpoint list: primary first, fallback second ────────────
-    Private Shared ReadOnly ApiEndpoints As String() = {
+    ' The LicenceServer setting in the app's config, when set, takes the place of both.
+    Private Shared ReadOnly LicenceServer As String = Configuration.ConfigurationManager.AppSettings("LicenceServer")
+    Private Shared ReadOnly ApiEndpoints As String() = If(String.IsNullOrWhiteSpace(LicenceServer), {
         "https://license.primary.example",
         "https://license.fallback.example"
-    }
+    }, {LicenceServer.Trim().TrimEnd("/"c)})
 
     ' Shared across all instances — HttpClient perf, connection pooling
     Private Shared ReadOnly _httpClient As New HttpClient() With {
