@@ -42,16 +42,16 @@ Module TestHelpers
         Return Application.OpenForms.OfType(Of T)().ToList()
     End Function
 
-    ''' <summary>Runs <paramref name="action"/>, pressing <paramref name="button"/> on every message box
-    ''' it opens; returns their captions.</summary>
-    Function AnswerBoxes(action As Action, Optional button As String = "OK") As List(Of String)
+    ''' <summary>Runs <paramref name="action"/>, pressing Yes or OK on every message box it opens;
+    ''' returns their captions.</summary>
+    Function AnswerBoxes(action As Action) As List(Of String)
         Dim captions As New List(Of String)
         Using timer As New Timer With {.Interval = 100}
             AddHandler timer.Tick,
                 Sub()
                     For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
                         captions.Add(box.Text)
-                        box.Controls.OfType(Of Button)().First(Function(b) b.Text = button).PerformClick()
+                        box.Controls.OfType(Of Button)().First(Function(b) b.Text = "Yes" OrElse b.Text = "OK").PerformClick()
                     Next
                 End Sub
             timer.Start()
