@@ -14,7 +14,7 @@ bash tools/netns.sh unshare -m bash -c '
   export HOME=$(mktemp -d)
   xvfb-run -a mono "$0" --noheader --labels=Before --result=.test-results/result.xml \
     tests/ElveNix.Tests/bin/Release/net48/ElveNix.Tests.dll \
-    tests/ElveNix.Updater.Tests/bin/Release/net48/ElveNix.Updater.Tests.dll "$@"' "$console" "$@" || true
+    tests/ElveNix.Updater.Tests/bin/Release/net48/ElveNix.Updater.Tests.dll "$@"' "$console" "$@" 2> .test-results/stderr.log || true
 run=$(grep -o '<test-run [^>]*>' .test-results/result.xml 2>/dev/null || true)
 passed=$(sed -n 's/.* passed="\([0-9]*\)".*/\1/p' <<<"$run")
 failed=$(sed -n 's/.* failed="\([0-9]*\)".*/\1/p' <<<"$run")

@@ -75,4 +75,28 @@ Public Class LicenceTests
         End Using
         Assert.That(LicenceToken.Load(), [Is].Null)
     End Sub
+
+    <Test>
+    Public Sub WithNoLicenceTheStartShowsOnlyTheLicenceWindowAndEndsWhenItIsClosed()
+        LicenceToken.Delete()
+        Dim shown As New List(Of String)
+        Dim boxes As List(Of String) = Nothing
+        ' The start runs on a thread of its own, as a new process's main thread, with no window yet.
+        Dim start As New Threading.Thread(
+            Sub()
+                Dim closer As New Timer With {.Interval = 200}
+                AddHandler closer.Tick, Sub()
+                                            shown.AddRange(Application.OpenForms.Cast(Of Form)().Select(Function(f) f.GetType().Name).Distinct().Except(shown))
+                                            OpenForms(Of FormLicence)().FirstOrDefault()?.Close()
+                                        End Sub
+                closer.Start()
+                boxes = AnswerBoxes(AddressOf Program.Main)
+                closer.Dispose()
+            End Sub)
+        start.SetApartmentState(Threading.ApartmentState.STA)
+        start.Start()
+        Assert.That(start.Join(30000), [Is].True, "the start ends")
+        Assert.That(shown, [Is].EqualTo({"FormLicence"}))
+        Assert.That(boxes, [Is].EqualTo({"No Licence"}))
+    End Sub
 End Class
