@@ -240,7 +240,7 @@ Public Class FormGlobe
         If e.TargetSenderID = _settings.SenderID AndAlso _myAlertID <> "" Then
             ShowStatus($"{e.ResponderLocation} is responding.")
         End If
-        For Each open In _alerts.Values.ToList()
+        For Each open In _alerts.Values
             If open.SenderID = e.TargetSenderID Then open.Card.TransitionToSomeoneResponding(e.ResponderLocation)
         Next
     End Sub

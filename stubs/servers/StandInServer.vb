@@ -1,5 +1,5 @@
 ' STAND-IN plumbing shared by the licence-server and consult-ring-server stand-ins: an HttpListener
-' on one address that hands each request, one at a time, to Answer and writes back its JSON.
+' on one address that hands each request to Answer and writes back its JSON.
 Imports System.IO
 Imports System.Net
 Imports System.Text
@@ -9,7 +9,6 @@ Public MustInherit Class StandInServer
     Implements IDisposable
 
     Private ReadOnly _listener As New HttpListener()
-    Private ReadOnly _gate As New Object()
 
     ''' <summary>Listens on <paramref name="prefix"/>, e.g. http://127.0.0.1:8470/.</summary>
     Public Sub Start(prefix As String)
@@ -33,9 +32,7 @@ Public MustInherit Class StandInServer
                 Using reader As New StreamReader(ctx.Request.InputStream, Encoding.UTF8)
                     body = reader.ReadToEnd()
                 End Using
-                SyncLock _gate
-                    reply = Answer(ctx.Request, body, status)
-                End SyncLock
+                reply = Answer(ctx.Request, body, status)
             Catch ex As Exception
                 status = 400
                 reply = Refusal(ex.Message)

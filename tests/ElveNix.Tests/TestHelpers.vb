@@ -83,7 +83,7 @@ Module TestHelpers
             If listen Then Network.StartListening()
         End Sub
 
-        ''' <summary>Waits for a message starting with <paramref name="start"/>, other than heartbeats.</summary>
+        ''' <summary>Waits for a message heard that starts with <paramref name="start"/>; Nothing if none comes.</summary>
         Function WaitHeard(start As String, Optional ms As Integer = 5000) As String
             Dim found As String = Nothing
             WaitFor(Function()
