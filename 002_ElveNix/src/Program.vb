@@ -13,30 +13,41 @@ Module Program
         Dim network As New NetworkManager(settings.SenderID)
         network.StartListening()
 
-        ' No window exists yet, so these awaits finish on the thread pool and waiting here is safe.
-        Dim check = LicenceManager.ValidateAsync().GetAwaiter().GetResult()
-        Select Case check.State
-            Case LicenceState.NotActivated
-                If Not FormLicence.TryNetworkDiscoveryAsync(network, settings).GetAwaiter().GetResult() Then
-                    Using dlg As New FormLicence(network)
-                        If dlg.ShowDialog() <> DialogResult.OK Then
-                            network.Dispose()
-                            Return
-                        End If
-                    End Using
-                End If
-            Case LicenceState.HardStop
-                FormLicenceWarning.ShowHardStop(check.Message)
-                network.Dispose()
-                Return
-            Case Else
-                FormLicenceWarning.ShowIfNeeded(check.State, check.Message)
-        End Select
+        ' The gate runs on this thread under a message loop of its own, set up before any window, so
+        ' that its windows and every await in it come back to this thread.
+        Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+        Dim gate As New ApplicationContext()
+        Dim passed = PassGateAsync(network, settings)
+        passed.ContinueWith(Sub(t) gate.ExitThread(), TaskScheduler.FromCurrentSynchronizationContext())
+        Application.Run(gate)
+        If Not passed.GetAwaiter().GetResult() Then
+            network.Dispose()
+            Return
+        End If
         LicensedFeatures.Refresh()
 
         network.AllowVpn = LicensedFeatures.Vpn
         network.SetServerPeers(LicenceToken.Load()?.Peers)
         Application.Run(New FormGlobe(settings, network, If(LicensedFeatures.UsbButton, New USBButtonManager(), Nothing)))
     End Sub
+
+    ''' <summary>True once the licence lets the program go on.</summary>
+    Private Async Function PassGateAsync(network As NetworkManager, settings As AppSettings) As Task(Of Boolean)
+        Dim check = Await LicenceManager.ValidateAsync()
+        Select Case check.State
+            Case LicenceState.NotActivated
+                If Not Await FormLicence.TryNetworkDiscoveryAsync(network, settings) Then
+                    Using dlg As New FormLicence(network)
+                        Return dlg.ShowDialog() = DialogResult.OK
+                    End Using
+                End If
+            Case LicenceState.HardStop
+                FormLicenceWarning.ShowHardStop(check.Message)
+                Return False
+            Case Else
+                FormLicenceWarning.ShowIfNeeded(check.State, check.Message)
+        End Select
+        Return True
+    End Function
 
 End Module

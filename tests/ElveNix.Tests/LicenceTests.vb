@@ -76,27 +76,22 @@ Public Class LicenceTests
         Assert.That(LicenceToken.Load(), [Is].Null)
     End Sub
 
-    <Test>
-    Public Sub WithNoLicenceTheStartShowsOnlyTheLicenceWindowAndEndsWhenItIsClosed()
+    <Test, Timeout(60000)>
+    Public Sub WithNoLicenceTheStartTriesTheOfferedKeyThenShowsOnlyTheLicenceWindowAndEndsWhenItIsClosed()
         LicenceToken.Delete()
         Dim shown As New List(Of String)
-        Dim boxes As List(Of String) = Nothing
-        ' The start runs on a thread of its own, as a new process's main thread, with no window yet.
-        Dim start As New Threading.Thread(
-            Sub()
-                Dim closer As New Timer With {.Interval = 200}
-                AddHandler closer.Tick, Sub()
-                                            shown.AddRange(Application.OpenForms.Cast(Of Form)().Select(Function(f) f.GetType().Name).Distinct().Except(shown))
-                                            OpenForms(Of FormLicence)().FirstOrDefault()?.Close()
-                                        End Sub
-                closer.Start()
-                boxes = AnswerBoxes(AddressOf Program.Main)
-                closer.Dispose()
-            End Sub)
-        start.SetApartmentState(Threading.ApartmentState.STA)
-        start.Start()
-        Assert.That(start.Join(30000), [Is].True, "the start ends")
-        Assert.That(shown, [Is].EqualTo({"FormLicence"}))
-        Assert.That(boxes, [Is].EqualTo({"No Licence"}))
+        ' The start runs on this thread, the one that Mono's WinForms serves, while another station
+        ' answers its query with a licence that the server refuses.
+        Using other As New Station("other"), closer As New Timer With {.Interval = 200}
+            AddHandler other.Network.LicenceQueryReceived, Sub() other.Network.SendLicenceOffer("other", "ABCD-EFGH-JKLM-NPQR", "Clinic", "Desk")
+            AddHandler closer.Tick, Sub()
+                                        shown.AddRange(OpenForms(Of Form)().Select(Function(f) f.GetType().Name).Distinct().Except(shown))
+                                        OpenForms(Of FormLicence)().FirstOrDefault()?.Close()
+                                    End Sub
+            closer.Start()
+            Assert.That(AnswerBoxes(AddressOf Program.Main), [Is].EqualTo({"Licence found on network", "Activation failed", "No Licence"}))
+        End Using
+        Assert.That(shown.Except({"MessageBoxForm"}), [Is].EqualTo({"FormLicence"}))
+        Assert.That(LicenceToken.Load(), [Is].Null)
     End Sub
 End Class
