@@ -77,6 +77,8 @@ Friend NotInheritable Class RingHalo
     ''' Passed as the insert-after window, this value puts a window into the topmost band.
     ''' </summary>
     Private Shared ReadOnly HWND_TOPMOST As New IntPtr(-1)
+    ''' <summary>Set when Present shows the window, which puts it over the globe until SitBelow runs.</summary>
+    Private _justShown As Boolean = False
 
     Public Sub New()
         MyBase.New()
@@ -127,10 +129,18 @@ Friend NotInheritable Class RingHalo
             Try
                 SetWindowPos(Handle, HWND_TOPMOST, 0, 0, 0, 0, SWP_NOSIZE Or SWP_NOMOVE Or SWP_NOACTIVATE Or SWP_NOOWNERZORDER)
                 SetWindowPos(Handle, globe.Handle, 0, 0, 0, 0, SWP_NOSIZE Or SWP_NOMOVE Or SWP_NOACTIVATE Or SWP_NOOWNERZORDER)
-            Catch ex As DllNotFoundException
+            Catch ex As TypeLoadException
                 ' No user32 (Mono on Linux): the window stays in the topmost band.
                 TopMost = True
             End Try
+            ' Where Present fell back, SetWindowPos may be a stub that does nothing (Mono's user32),
+            ' so the window just shown covers the globe: it keeps to the topmost band and the globe
+            ' is raised above it, once a showing, as raising it also asks to activate it.
+            If _justShown AndAlso BackgroundImage IsNot Nothing Then
+                TopMost = True
+                globe.BringToFront()
+            End If
+            _justShown = False
         End If
     End Sub
 
@@ -138,7 +148,10 @@ Friend NotInheritable Class RingHalo
     ''' on screen, at <paramref name="alpha"/> (0..255) over the bitmap's own per-pixel alpha.</summary>
     Public Sub Present(bmp As Bitmap, location As Point, alpha As Byte)
         Bounds = New Rectangle(location, bmp.Size)
-        If Not Visible Then Show()
+        If Not Visible Then
+            Show()
+            _justShown = True
+        End If
         Try
             Dim screenDc As IntPtr = GetDC(IntPtr.Zero)
             Dim memDc As IntPtr = CreateCompatibleDC(screenDc)
@@ -153,8 +166,8 @@ Friend NotInheritable Class RingHalo
             DeleteObject(hBmp)
             DeleteDC(memDc)
             ReleaseDC(IntPtr.Zero, screenDc)
-        Catch ex As DllNotFoundException
-            ' No user32 (Mono on Linux): the bitmap becomes the background, at that opacity.
+        Catch ex As TypeLoadException
+            ' No user32, or no GetDC in it (Mono on Linux): the bitmap becomes the background, at that opacity.
             Dim earlier As Image = BackgroundImage
             BackgroundImage = New Bitmap(bmp)
             If earlier IsNot Nothing Then earlier.Dispose()

@@ -47,6 +47,12 @@ Public Class AddOnTests
             Dim consult = DirectCast(Field(ring, "_consult"), RingConsult)
             Assert.That((consult.BookedMin, consult.TypeName, consult.Paused), [Is].EqualTo((20, "Review", False)))
             Assert.That(RingMath.Words(consult, 60).Big, [Is].EqualTo("19"))
+            SetField(ring, "_tick", New Timer())
+            Assert.That(WaitFor(Function()
+                                    Run(ring, "OnTick", Nothing, EventArgs.Empty)
+                                    Dim halo = DirectCast(Field(ring, "_halo"), RingHalo)
+                                    Return halo IsNot Nothing AndAlso halo.Visible AndAlso halo.BackgroundImage IsNot Nothing
+                                End Function), [Is].True, "the ring is drawn round the globe")
             Dim centre As Point
             Using bmp = RingPainter.Paint(consult, 60, 120, True, 0, True, centre)
                 Dim c = centre, b = bmp
