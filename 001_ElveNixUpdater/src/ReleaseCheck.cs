@@ -30,11 +30,13 @@ namespace ElveNix.Updater
         [DataMember(Name = "sha256")] public string Sha256 { get; set; } = "";
         [DataMember(Name = "published")] public string Published { get; set; } = "";
         [DataMember(Name = "commit")] public string Commit { get; set; } = "";
+        [DataMember(Name = "pinned")] public bool Pinned { get; set; }
     }
 
     /// <summary>
     /// Unsigned wrapper from the server. Manifest and Signature hold base64 text, and only the
-    /// decoded Manifest bytes are covered by the signature.
+    /// decoded Manifest bytes are covered by the signature, so an older release is installed only
+    /// when the signed manifest is pinned too.
     /// </summary>
     [DataContract]
     public sealed class ServerAnswer
@@ -137,6 +139,7 @@ namespace ElveNix.Updater
             // stop.
             if (m.Product != Product) { why = "signed manifest is not for ElveNix"; return Decision.Refuse; }
             if (m.Version != answer.Wanted) { why = "server offered " + answer.Wanted + " but the signed manifest is for " + m.Version; return Decision.Refuse; }
+            if (have != null && have.CompareTo(w) > 0 && !m.Pinned) { why = "the signed manifest for the older " + m.Version + " is not pinned"; return Decision.Refuse; }
             // The file name is constrained here before anything uses it, so a
             // crafted name cannot point outside our own folder.  The download
             // address comes from the server's wrapper and must be https.

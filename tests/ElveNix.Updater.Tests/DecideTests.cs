@@ -59,22 +59,25 @@ public class DecideTests
         return sig;
     }
 
-    ServerAnswer Offer(string version, string file = "ElveNix-1.2.0.0.msi", byte[] signature = null)
+    ServerAnswer Offer(string version, string file = "ElveNix-1.2.0.0.msi", byte[] signature = null,
+                       string pinned = "false", string signedPin = "false")
     {
         var manifest = Encoding.UTF8.GetBytes("{\"product\":\"ElveNix\",\"version\":\"" + version +
-            "\",\"file\":\"" + file + "\",\"size\":1234,\"sha256\":\"" + new string('a', 64) + "\"}");
+            "\",\"file\":\"" + file + "\",\"size\":1234,\"sha256\":\"" + new string('a', 64) + "\",\"pinned\":" + signedPin + "}");
         var json = "{\"wanted\":\"" + version + "\",\"url\":\"https://updates.invalid/x.msi\",\"manifest\":\"" +
             Convert.ToBase64String(manifest) + "\",\"signature\":\"" +
-            Convert.ToBase64String(signature ?? Sign(manifest)) + "\"}";
+            Convert.ToBase64String(signature ?? Sign(manifest)) + "\",\"pinned\":" + pinned + "}";
         return ReleaseCheck.ParseAnswer(Encoding.UTF8.GetBytes(json));
     }
 
     [Test]
-    public void SignedNewerReleaseIsInstalled()
+    public void SignedNewerOrSignedPinnedReleaseIsInstalled()
     {
         var d = ReleaseCheck.Decide(Offer("1.2.0.0"), "1.1.0.0", _keys, out var m, out var why);
         Assert.That(d, Is.EqualTo(Decision.Install), why);
         Assert.That(m.File, Is.EqualTo("ElveNix-1.2.0.0.msi"));
+        d = ReleaseCheck.Decide(Offer("1.2.0.0", pinned: "true", signedPin: "true"), "1.3.0.0", _keys, out m, out why);
+        Assert.That(d, Is.EqualTo(Decision.Install), why);
     }
 
     [Test]
@@ -86,6 +89,8 @@ public class DecideTests
         Assert.That(why, Is.EqualTo("none"));
         Assert.That(ReleaseCheck.Decide(Offer("1.2.0.0"), "1.2.0.0", _keys, out m, out why), Is.EqualTo(Decision.UpToDate));
         Assert.That(ReleaseCheck.Decide(Offer("1.2.0.0"), "1.3.0.0", _keys, out m, out why), Is.EqualTo(Decision.KeepNewer));
+        Assert.That(ReleaseCheck.Decide(Offer("1.2.0.0", pinned: "true"), "1.3.0.0", _keys, out m, out why), Is.EqualTo(Decision.Refuse));
+        Assert.That(why, Is.EqualTo("the signed manifest for the older 1.2.0.0 is not pinned"));
         Assert.That(ReleaseCheck.Decide(Offer("1.2"), "1.1.0.0", _keys, out m, out why), Is.EqualTo(Decision.Refuse));
         Assert.That(m, Is.Null);
     }
