@@ -153,8 +153,7 @@ Partial Public NotInheritable Class ConsultRingController
     Private Function CheckCertificate(sender As Object, cert As X509Certificate,
                                       chain As X509Chain,
                                       errors As SslPolicyErrors) As Boolean
-        If errors = SslPolicyErrors.None Then Return True
-        Return IsPrivateHost(_host)
+        Return errors = SslPolicyErrors.None
     End Function
 
     Friend Shared Function IsPrivateHost(host As String) As Boolean

@@ -41,6 +41,8 @@ Public Class AddOnTests
             SetField(ring, "_http", Run(ring, "NewHttpClient"))
             SetField(ring, "_pollTimer", New Timer())
             SetField(ring, "_enabled", True)
+            Assert.That(Run(ring, "CheckCertificate", Nothing, Nothing, Nothing, Net.Security.SslPolicyErrors.RemoteCertificateChainErrors),
+                        [Is].False, "a certificate that fails its checks is refused on a private host too")
 
             Run(ring, "OnPollTick", Nothing, EventArgs.Empty)
             Assert.That(WaitFor(Function() Field(ring, "_consult") IsNot Nothing), [Is].True)
