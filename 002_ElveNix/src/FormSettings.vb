@@ -139,8 +139,13 @@ Partial Public Class FormSettings
                 _cmbAudio.SelectedItem = item : found = True : Exit For
             End If
         Next
-        ' If nothing matched, the first entry, the system beep, is chosen.
-        If Not found AndAlso _cmbAudio.Items.Count > 0 Then _cmbAudio.SelectedIndex = 0
+        ' A saved file from another folder, picked through Browse, goes back into the path label,
+        ' with no entry chosen. Otherwise, if nothing matched, the first entry, the system beep, is chosen.
+        If Not found AndAlso Not String.IsNullOrWhiteSpace(_original.AudioFilePath) Then
+            _lblAudioPath.Text = _original.AudioFilePath
+        ElseIf Not found AndAlso _cmbAudio.Items.Count > 0 Then
+            _cmbAudio.SelectedIndex = 0
+        End If
 
         ' TrackBar.Value throws outside Minimum..Maximum, so the stored volume is clamped to
         ' 1..100 first; for example, 0 becomes 1 and 150 becomes 100.

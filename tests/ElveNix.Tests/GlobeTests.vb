@@ -132,6 +132,7 @@ Public Class GlobeTests
     <Test>
     Public Sub TheSettingsItemSavesWhatIsEditedAndRefusesAnEmptyLocation()
         Deliver(_network, "HEARTBEAT|b|Desk")
+        _settings.AudioFilePath = Path.Combine(Path.GetTempPath(), "browsed alarm.wav")
         Application.DoEvents()
         Dim steps As New Timer With {.Interval = 200}
         AddHandler steps.Tick,
@@ -156,6 +157,7 @@ Public Class GlobeTests
         Dim saved = AppSettings.Load()
         Assert.That(saved.LocationName, [Is].EqualTo("Ward 9"))
         Assert.That(saved.AlertVolume, [Is].EqualTo(40))
+        Assert.That(saved.AudioFilePath, [Is].EqualTo(_settings.AudioFilePath), "a browsed sound is kept")
         Assert.That(saved.AssistTargets.Single().Name, [Is].EqualTo("Desk"))
         Assert.That(saved.SenderID, [Is].EqualTo("me"))
         Assert.That(MenuItem("Request assistance"), [Is].Not.Null, "the globe works with the new settings")
