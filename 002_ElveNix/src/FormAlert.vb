@@ -544,9 +544,11 @@ Public Class FormAlert
         }
         btnDismiss.FlatAppearance.BorderSize = 2
         btnDismiss.FlatAppearance.BorderColor = System.Drawing.Color.White
+        ' Once also-respond has notified the host, Dismiss only closes, as in the responding view.
+        Dim notified As Boolean = False
         AddHandler btnDismiss.Click,
             Sub(s, e)
-                _onDismiss?.Invoke()
+                If Not notified Then _onDismiss?.Invoke()
                 Me.Close()
             End Sub
         Controls.Add(btnDismiss)
@@ -571,6 +573,7 @@ Public Class FormAlert
             Sub(s, ev)
                 _onRespond?.Invoke()
                 _onDismiss?.Invoke()
+                notified = True
                 btnAlsoRespond.Visible = False
                 btnDismiss.Location = New System.Drawing.Point(175, 355)
             End Sub

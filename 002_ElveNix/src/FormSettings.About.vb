@@ -28,13 +28,13 @@ Partial Public Class FormSettings
                                              e.Graphics.DrawImage(aboutLogo, New System.Drawing.Rectangle(12, (headerBand.Height - h) \ 2, w, h))
                                          Else
                                              ' With no logo, the product name and tagline are
-                                             ' painted as text at fixed offsets, with each font
+                                             ' painted as text at fixed offsets, with each font and brush
                                              ' disposed after the paint.
                                              Using f As New System.Drawing.Font("Segoe UI", 22.0F, System.Drawing.FontStyle.Bold)
                                                  e.Graphics.DrawString("ElveNix", f, System.Drawing.Brushes.White, New System.Drawing.PointF(PAD, 16.0F))
                                              End Using
-                                             Using f2 As New System.Drawing.Font("Segoe UI", 11.0F)
-                                                 e.Graphics.DrawString("When in need, elvenix", f2, New System.Drawing.SolidBrush(System.Drawing.Color.FromArgb(124, 156, 240)), New System.Drawing.PointF(22.0F, 62.0F))
+                                             Using f2 As New System.Drawing.Font("Segoe UI", 11.0F), b As New System.Drawing.SolidBrush(System.Drawing.Color.FromArgb(124, 156, 240))
+                                                 e.Graphics.DrawString("When in need, elvenix", f2, b, New System.Drawing.PointF(22.0F, 62.0F))
                                              End Using
                                          End If
                                      End Sub
