@@ -249,8 +249,8 @@ Partial Public NotInheritable Class ConsultRingController
     End Sub
 
     Private Function UpdateAnchor(c As RingConsult) As Boolean
-        Dim me_ As Double = LocalE()
-        If _anchorId <> c.Id OrElse _anchorPaused <> c.Paused OrElse Math.Abs(me_ - c.ElapsedS) > 3 Then
+        Dim nowE As Double = LocalE()
+        If _anchorId <> c.Id OrElse _anchorPaused <> c.Paused OrElse Math.Abs(nowE - c.ElapsedS) > 3 Then
             _anchorId = c.Id
             _anchorE = c.ElapsedS
             _anchorPaused = c.Paused
@@ -380,11 +380,11 @@ Partial Public NotInheritable Class ConsultRingController
 
             Dim c = _consult
             If c IsNot Nothing Then
-                Dim me_ As Double = LocalE()
+                Dim nowE As Double = LocalE()
                 If want AndAlso Not c.Paused Then
-                    If RingMath.Crossed(RingMath.Bounds(c.Segs, c.BookedMin), _lastE, me_) Then StartPulse()
+                    If RingMath.Crossed(RingMath.Bounds(c.Segs, c.BookedMin), _lastE, nowE) Then StartPulse()
                 End If
-                _lastE = me_
+                _lastE = nowE
             End If
             Dim pulseBusy = StepPulse()
             Dim fadeBusy = (_fade <> prevFade) OrElse (_fade > 0 AndAlso _fade < 1)
@@ -542,7 +542,7 @@ Partial Public NotInheritable Class ConsultRingController
         Catch
         End Try
         body = (body & "").Trim()
-        Return If(body.Length > LOST_AFTER_S, body.Substring(0, LOST_AFTER_S) & "…", body)
+        Return If(body.Length > 120, body.Substring(0, 120) & "…", body)
     End Function
 
     Private Shared _lastLogLine As String = ""

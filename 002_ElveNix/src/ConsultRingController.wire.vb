@@ -11,7 +11,7 @@ Partial Public NotInheritable Class ConsultRingController
             Exit Function
         End If
 
-        Dim untilNow = Date.Now - _keyReadAt, ageMin = untilNow.TotalMinutes
+        Dim ageMin = (Date.Now - _keyReadAt).TotalMinutes
         If (_key <> "" AndAlso ageMin < 30) OrElse (_key = "" AndAlso ageMin < 2) Then Exit Function
 
         _keyReadAt = Date.Now
@@ -60,7 +60,7 @@ Partial Public NotInheritable Class ConsultRingController
             nextDelay = 30
         Finally
             If _enabled AndAlso gen = _gen AndAlso Not _disposed Then
-                _pollTimer.Interval = Math.Max(3, Math.Min(300, nextDelay)) * REDRAW_MS
+                _pollTimer.Interval = Math.Max(3, Math.Min(300, nextDelay)) * 1000
                 _pollTimer.Start()
             End If
         End Try
@@ -69,10 +69,10 @@ Partial Public NotInheritable Class ConsultRingController
     Private Async Function ActAsync(what As String, Optional extra As Dictionary(Of String, Object) = Nothing) As Task
         Dim c = _consult
         If c Is Nothing OrElse _http Is Nothing Then Exit Function
-        Dim body0 = New Dictionary(Of String, Object) From {{"id", c.Id}, {"what", what}}
+        Dim body = New Dictionary(Of String, Object) From {{"id", c.Id}, {"what", what}}
         If extra IsNot Nothing Then
             For Each kv In extra
-                body0(kv.Key) = kv.Value
+                body(kv.Key) = kv.Value
             Next
         End If
         Dim gen = _gen
@@ -80,7 +80,7 @@ Partial Public NotInheritable Class ConsultRingController
         Try
             Await RefreshKeyAsync()
             Using req = NewRequest(HttpMethod.Post, RingAddress("/api/desk/ring/act"))
-                req.Content = New StringContent(JsonSerializer.Serialize(body0),
+                req.Content = New StringContent(JsonSerializer.Serialize(body),
                                                 Encoding.UTF8, "application/json")
                 Using resp = Await _http.SendAsync(req)
                     Dim txt = Await resp.Content.ReadAsStringAsync()

@@ -186,9 +186,9 @@ Friend NotInheritable Class RingPainter
             Using gr As Graphics = Graphics.FromImage(bmp)
                 gr.Clear(Color.Transparent) : gr.SmoothingMode = SmoothingMode.AntiAlias : gr.PixelOffsetMode = PixelOffsetMode.HighQuality : gr.TextRenderingHint = TextRenderingHint.AntiAlias
                 Dim box As New RectangleF(cx - g.RMid, cy - g.RMid, 2.0F * g.RMid, 2.0F * g.RMid)
-                ' totMin is in seconds, BookedMin × 60 with a floor of 60, and fracE is the
+                ' totS is the booking in seconds, BookedMin × 60 with a floor of 60, and fracE is the
                 ' elapsed share clamped to 0..1.
-                Dim totMin As Double = Math.Max(60.0, c.BookedMin * 60.0), fracE As Double = Math.Max(0.0, Math.Min(1.0, e / totMin))
+                Dim totS As Double = Math.Max(60.0, c.BookedMin * 60.0), fracE As Double = Math.Max(0.0, Math.Min(1.0, e / totS))
                 If glow > 0.001 Then
                     Dim r0g As Single = g.R0 + g.Gap
                     For k As Integer = 3 To 1 Step -1
@@ -207,15 +207,15 @@ Friend NotInheritable Class RingPainter
                 If c.Segs.Count = 0 Then
                     fr.Add(New Double() {0.0, 1.0})
                 Else
-                    For Each s As RingSegment In c.Segs : fr.Add(New Double() {s.StartS / totMin, s.EndS / totMin}) : Next
+                    For Each s As RingSegment In c.Segs : fr.Add(New Double() {s.StartS / totS, s.EndS / totS}) : Next
                 End If
                 ' The gap is a fixed pixel length turned into a share of the circumference; at d =
-                ' 200 that is 4.4 / 735.1 ≈ 0.006 of a turn. Once e reaches totMin, curIdx is −1
+                ' 200 that is 4.4 / 735.1 ≈ 0.006 of a turn. Once e reaches totS, curIdx is −1
                 ' and no segment is highlighted.
-                Dim gapArc As Double = If(fr.Count > 1, Math.Max(2.0, d * 0.022) / (Math.PI * 2 * g.RMid), 0.0), curIdx As Integer = If(e < totMin, RingMath.SegIndex(c.Segs, e), -1)
-                ' The running colour follows the unclamped share e/totMin, and the inactive grey
+                Dim gapArc As Double = If(fr.Count > 1, Math.Max(2.0, d * 0.022) / (Math.PI * 2 * g.RMid), 0.0), curIdx As Integer = If(e < totS, RingMath.SegIndex(c.Segs, e), -1)
+                ' The running colour follows the unclamped share e/totS, and the inactive grey
                 ' is used while paused.
-                Dim curC As Color = If(c.Paused, txtInactiveSeg, RingMath.RingColour(e / totMin))
+                Dim curC As Color = If(c.Paused, txtInactiveSeg, RingMath.RingColour(e / totS))
                 Using pBack As New Pen(SegShadow, g.Th + 2.0F), pDepl As New Pen(SegFill, g.Th), pBook As New Pen(SegHilit, g.Th), pRun As New Pen(curC, g.Th)
                     ' Flat caps end each stroke exactly at its angle, so the gaps between segments
                     ' stay open.
@@ -250,7 +250,7 @@ Friend NotInheritable Class RingPainter
                 End Using
             End Using
             ' A new bitmap is returned on each call, and the caller takes ownership of it.
-            Paint = bmp
+            Return bmp
         End Using
     End Function
 
