@@ -56,7 +56,7 @@ Partial Public Class FormSettings
         ' Steps past the version line and a gap before the separator.
         y += 12 + 16
         tp.Controls.Add(New System.Windows.Forms.Label() With {.BorderStyle = System.Windows.Forms.BorderStyle.Fixed3D,
-            .Size = New System.Drawing.Size(TAB_H, 2), .Location = New System.Drawing.Point(PAD, y)})
+            .Size = New System.Drawing.Size(460, 2), .Location = New System.Drawing.Point(PAD, y)})
         y += 14
 
         ' Rows are 26 pixels apart, and the last one adds 10 more before the separator.
@@ -70,7 +70,7 @@ Partial Public Class FormSettings
 
         ' Separator + copyright + links
         tp.Controls.Add(New System.Windows.Forms.Label() With {.BorderStyle = System.Windows.Forms.BorderStyle.Fixed3D,
-            .Size = New System.Drawing.Size(TAB_H, 2), .Location = New System.Drawing.Point(PAD, y)})
+            .Size = New System.Drawing.Size(460, 2), .Location = New System.Drawing.Point(PAD, y)})
         y += 14
         ' The year comes from the clock each time the tab is built.
         tp.Controls.Add(New System.Windows.Forms.Label() With {.Text = $"© {DateTime.Now.Year} ElveNix Pty Ltd. All rights reserved.",

@@ -247,7 +247,7 @@ Partial Public Class FormSettings
         _trkOpacity = New TrackBar() With {
             .Location = New System.Drawing.Point(168, y - 8),
             .Size = New System.Drawing.Size(250, 45),
-            .Minimum = PAD, .Maximum = 100, .TickFrequency = 10, .LargeChange = 10, .SmallChange = 5
+            .Minimum = 20, .Maximum = 100, .TickFrequency = 10, .LargeChange = 10, .SmallChange = 5
         }
         AddHandler _trkOpacity.ValueChanged, Sub(s, e) _lblOpacityValue.Text = CStr(_trkOpacity.Value) & "%"
         tp.Controls.Add(_trkOpacity) : _trkOpacity.BringToFront()

@@ -12,10 +12,9 @@ Partial Public Class FormSettings
 
     Private Function BuildLicenceTab() As TabPage
         Dim tp As New TabPage("Licence") With {.AutoScroll = True}
-        Dim tpLic = tp
         Dim y As Integer = PAD
 
-        TabLabel(tpLic, "Your current ElveNix licence details.", y, True) : y += 36
+        TabLabel(tp, "Your current ElveNix licence details.", y, True) : y += 36
 
         ' Read afresh on every build, so the rebuild after an import shows whatever
         ' LicenceToken.Load then returns.
@@ -30,8 +29,8 @@ Partial Public Class FormSettings
                 .ForeColor = System.Drawing.Color.FromArgb(160, 0, 0),
                 .Font = New System.Drawing.Font("Segoe UI", 10.0F)
             }
-            tpLic.Controls.Add(lblNone)
-            AddImportButton(tpLic, y + 76, False)
+            tp.Controls.Add(lblNone)
+            AddImportButton(tp, y + 76, False)
             Return tp
         End If
 
@@ -41,7 +40,7 @@ Partial Public Class FormSettings
         ' dark red and is shown as Expired. The colour is reused for the status row and the server
         ' message.
         Select Case token.Status.ToLower()
-            Case "ok" : warnColor = System.Drawing.Color.FromArgb(PAD, 140, 60)
+            Case "ok" : warnColor = System.Drawing.Color.FromArgb(20, 140, 60)
             Case "trial" : warnColor = System.Drawing.Color.FromArgb(30, 90, 200)
             Case "warning" : warnColor = System.Drawing.Color.FromArgb(160, 120, 0)
             Case "grace" : warnColor = System.Drawing.Color.FromArgb(180, 80, 0)
@@ -57,17 +56,17 @@ Partial Public Class FormSettings
             Case Else : statusDisplay = "Expired"
         End Select
 
-        LicenceRow(tpLic, "Licence key:", token.LicenceKey, y, New System.Drawing.Font("Consolas", 10.0F, System.Drawing.FontStyle.Bold)) : y += 36
-        LicenceRow(tpLic, "Site:", token.SiteName, y) : y += 36
-        LicenceRow(tpLic, "Status:", statusDisplay, y, , warnColor, True) : y += 36
-        LicenceRow(tpLic, "Activated:", token.IssuedAt.ToLocalTime().ToString("dd MMM yyyy"), y) : y += 36
+        LicenceRow(tp, "Licence key:", token.LicenceKey, y, New System.Drawing.Font("Consolas", 10.0F, System.Drawing.FontStyle.Bold)) : y += 36
+        LicenceRow(tp, "Site:", token.SiteName, y) : y += 36
+        LicenceRow(tp, "Status:", statusDisplay, y, , warnColor, True) : y += 36
+        LicenceRow(tp, "Activated:", token.IssuedAt.ToLocalTime().ToString("dd MMM yyyy"), y) : y += 36
 
         ' A ValidUntil more than five years ahead is shown as a dash; otherwise the date is
         ' followed by the day count. At 30 days or fewer the row turns orange-brown; for example,
         ' 12 days remaining shows the date and (12 days remaining) in that colour.
         Dim expiryDisplay = If(token.ValidUntil > DateTime.UtcNow.AddYears(5), "—",
             token.ValidUntil.ToLocalTime().ToString("dd MMM yyyy") & String.Format("  ({0} days remaining)", token.DaysRemaining))
-        LicenceRow(tpLic, "Licence expiry:", expiryDisplay, y, , If(token.DaysRemaining <= 30, System.Drawing.Color.FromArgb(160, 80, 0), System.Drawing.Color.Black)) : y += 36
+        LicenceRow(tp, "Licence expiry:", expiryDisplay, y, , If(token.DaysRemaining <= 30, System.Drawing.Color.FromArgb(160, 80, 0), System.Drawing.Color.Black)) : y += 36
 
         ' Add-ons on this licence.
         Dim addOns As New List(Of String)
@@ -75,25 +74,25 @@ Partial Public Class FormSettings
         If LicensedFeatures.UsbButton Then addOns.Add("USB panic button")
         ' In a single-line If, every statement after the colon belongs to Then, so y advances only
         ' when the Add-ons row is drawn.
-        If addOns.Count > 0 Then LicenceRow(tpLic, "Add-ons:", String.Join(", ", addOns), y) : y += 36
+        If addOns.Count > 0 Then LicenceRow(tp, "Add-ons:", String.Join(", ", addOns), y) : y += 36
 
-        LicenceRow(tpLic, "Last check-in:", token.IssuedAt.ToLocalTime().ToString("dd MMM yyyy HH:mm"), y) : y += 48
+        LicenceRow(tp, "Last check-in:", token.IssuedAt.ToLocalTime().ToString("dd MMM yyyy HH:mm"), y) : y += 48
 
         ' The server's message appears only when it has text, in the status colour, and pushes the
         ' link down 44 pixels.
         If Not String.IsNullOrWhiteSpace(token.Message) Then
             Dim msgLbl As New System.Windows.Forms.Label() With {.Text = token.Message, .Location = New System.Drawing.Point(PAD, y), .Size = New System.Drawing.Size(440, 40), .Font = New System.Drawing.Font("Segoe UI", 9.0F, System.Drawing.FontStyle.Italic), .ForeColor = warnColor}
-            tpLic.Controls.Add(msgLbl) : y += 44
+            tp.Controls.Add(msgLbl) : y += 44
         End If
 
         Dim btnSub As New System.Windows.Forms.Label() With {.Text = "Manage your subscription at elvenix.example →", .Location = New System.Drawing.Point(PAD, y), .AutoSize = True, .Font = New System.Drawing.Font("Segoe UI", 9.0F, System.Drawing.FontStyle.Underline), .ForeColor = System.Drawing.Color.FromArgb(23, 99, 122), .Cursor = System.Windows.Forms.Cursors.Hand}
         ' UseShellExecute is needed because .NET does not use the shell by default, and without it
         ' Process.Start cannot open a web address in the default browser.
         AddHandler btnSub.Click, Sub(s, e) System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo("https://elvenix.example") With {.UseShellExecute = True})
-        tpLic.Controls.Add(btnSub)
+        tp.Controls.Add(btnSub)
 
         ' Passing True switches the button to its Replace wording.
-        AddImportButton(tpLic, y + 34, True)
+        AddImportButton(tp, y + 34, True)
 
         Return tp
     End Function

@@ -152,9 +152,9 @@ Partial Public Class FormSettings
         _trkVolume.Value = Math.Max(1, Math.Min(100, _original.AlertVolume))
         _lblVolumeValue.Text = CStr(_trkVolume.Value) & "%"
 
-        ' Same clamp against the Transparency slider, whose minimum is PAD (20), so a stored 5
+        ' Same clamp against the Transparency slider, whose minimum is 20, so a stored 5
         ' shows as 20.
-        _trkOpacity.Value = Math.Max(PAD, Math.Min(100, _original.TransparencyPercent))
+        _trkOpacity.Value = Math.Max(20, Math.Min(100, _original.TransparencyPercent))
         _lblOpacityValue.Text = CStr(_trkOpacity.Value) & "%"
         _chkRipples.Checked = _original.RipplesEnabled
         _chkLightGlobe.Checked = _original.LightGlobe
