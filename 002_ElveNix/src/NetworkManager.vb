@@ -10,7 +10,7 @@ Public Class NetworkManager
     Public Const UDP_PORT As Integer = 45678
     Private Const BROADCAST_IP As String = "255.255.255.255"
 
-    'Lines for the Virtual Private Network (VPN) guard. In a company running desktop ElveNix, employees often
+    'The Virtual Private Network (VPN) guard. In a company running desktop ElveNix, employees often
     'connect over a VPN (Windows calls it a "Ras"/"WAN Miniport" adapter). If a VPN bridges the sending and
     'responding offices' subnets, every subnet directed broadcast leaks to the other site, leading to
     '"received from other networks" cross-alerts. VPN adapters are therefore excluded by default, and a
@@ -20,7 +20,7 @@ Public Class NetworkManager
     Private ReadOnly _mySenderID As String
     Private _suspended As Boolean = False
 
-    '--- Lines for the VPN guard state. Peer addresses can be literal IPs or host names; host names are
+    '--- The VPN guard state. Peer addresses can be literal IPs or host names; host names are
     '    resolved periodically (off the send path) so hand-maintained DNS records for off-site hosts work. ---
     Private Const LEARNED_PEER_TTL_S As Integer = 60
     Private Const HOST_RESOLVE_EVERY_S As Integer = 120
@@ -32,10 +32,10 @@ Public Class NetworkManager
     Private _lastHostResolve As DateTime = DateTime.MinValue
     Private ReadOnly _learnedPeers As New Dictionary(Of String, DateTime)()
 
-    '--- Lines for the VPN allowance. See ListenLoop's IsFromLocalNetwork check. Default off. ---
+    '--- The VPN allowance. See ListenLoop's IsFromLocalNetwork check. Default off. ---
     Private _allowVpn As Boolean = False
 
-    'Lines for the subnets/interfaces ElveNix is allowed to receive/send on (see IsFromLocalNetwork). ---
+    'The subnets/interfaces ElveNix is allowed to receive/send on (see IsFromLocalNetwork). ---
     Private _allowedIfaces As Dictionary(Of Integer, List(Of KeyValuePair(Of IPAddress, IPAddress))) =
         New Dictionary(Of Integer, List(Of KeyValuePair(Of IPAddress, IPAddress)))()
     Private _subnetTargets As List(Of KeyValuePair(Of IPAddress, IPAddress)) =
@@ -43,7 +43,7 @@ Public Class NetworkManager
     Private _subnetsAt As DateTime = DateTime.MinValue
     Private Const SUBNET_REFRESH_S As Integer = 30
 
-    'Lines for the user's VPN allowance setting. Changing it invalidates the cached subnet list. ---
+    'The user's VPN allowance setting. Changing it invalidates the cached subnet list. ---
     Public Property AllowVpn As Boolean
         Get
             Return _allowVpn
@@ -63,7 +63,7 @@ Public Class NetworkManager
         End Set
     End Property
 
-    '--- Lines for the small de-duplication guard: a single send can arrive twice over several network
+    '--- The small de-duplication guard: a single send can arrive twice over several network
     '    paths, so drop a byte-identical datagram seen again within the window. ---
     Private ReadOnly _recentLock As New Object()
     Private ReadOnly _recentMessages As New Dictionary(Of String, DateTime)()
@@ -83,9 +83,9 @@ Public Class NetworkManager
     Public Event RespondingReceived As EventHandler(Of RespondingEventArgs)
     Public Event HeartbeatReceived As EventHandler(Of HeartbeatEventArgs)
     Public Event RespondedReceived As EventHandler(Of HeartbeatEventArgs)
-    '--- Lines for raised when a Licence offer is received from another machine on the LAN. ---
+    '--- Raised when a Licence offer is received from another machine on the LAN. ---
     Public Event LicenceOfferReceived As EventHandler(Of LicenceOfferEventArgs)
-    '--- Lines for raised when a 'Need an Extra Pair of Eyes' assist request arrives from a colleague. ---
+    '--- Raised when a 'Need an Extra Pair of Eyes' assist request arrives from a colleague. ---
     Public Event AssistRequestReceived As EventHandler(Of AssistEventArgs)
     Public Event AssistAckReceived As EventHandler(Of AssistEventArgs)
     Public Event AssistDeclineReceived As EventHandler(Of AssistEventArgs)
@@ -96,7 +96,7 @@ Public Class NetworkManager
         _mySenderID = mySenderID
     End Sub
 
-    '--- Lines for suspending network activity (UDP sending and listening). It stops the Listener Thread. ---
+    '--- Suspends network activity (UDP sending and listening). It stops the Listener Thread. ---
     Public Sub Suspend()
         _suspended = True
         _isRunning = False
@@ -120,11 +120,11 @@ Public Class NetworkManager
         If _suspended Then Return
         Try
             _listener = New UdpClient()
-            _listener.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.IpTimeToLive, True)
-            '--- Lines to bind to the UDP port, and allow Broadcast messages on the network. ---
+            _listener.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
+            '--- Bind to the UDP port, and allow Broadcast messages on the network. ---
             _listener.Client.Bind(New IPEndPoint(IPAddress.Any, UDP_PORT))
             _listener.EnableBroadcast = True
-            '--- Lines to request the incoming datagram's interface index (needed to identify the source NIC
+            '--- Request the incoming datagram's interface index (needed to identify the source NIC
             '    for the VPN guard). Best-effort: if it's unsupported here, the code paths handle a
             '    non-identified interface gracefully. ---
             Try
@@ -133,7 +133,7 @@ Public Class NetworkManager
             End Try
             _isRunning = True
             Dim activeClient = _listener
-            '--- Lines to start the Listener Thread. ---
+            '--- Start the Listener Thread. ---
             _listenThread = New Thread(Sub() ListenLoop(activeClient)) With {
                 .IsBackground = True,
                 .Name = "ElveNix-UDPListener"
@@ -147,10 +147,10 @@ Public Class NetworkManager
         End Try
     End Sub
 
-    '--- Lines for the listener Thread. It runs until stopped or until the listener it was started with is replaced. ---
+    '--- The listener Thread. It runs until stopped or until the listener it was started with is replaced. ---
     Private Sub ListenLoop(ByVal client As UdpClient)
         Dim buffer(65535) As Byte
-        '--- Lines to loop and listen, whilst checking for the correct listener instance. ---
+        '--- Loop and listen, whilst checking for the correct listener instance. ---
         While _isRunning AndAlso client Is _listener
             Try
                 Dim remoteEP As EndPoint = New IPEndPoint(IPAddress.Any, 0)
@@ -166,7 +166,7 @@ Public Class NetworkManager
                     bytesRead = client.Client.ReceiveFrom(buffer, remoteEP)
                 End Try
                 Dim fromIP = DirectCast(remoteEP, IPEndPoint).Address
-                '--- Lines for the VPN guard: drop datagrams arriving over the VPN tunnel unless allowed. ---
+                '--- The VPN guard: drop datagrams arriving over the VPN tunnel unless allowed. ---
                 If Not _allowVpn AndAlso Not IsFromLocalNetwork(fromIP, ipInfo.Interface) Then Continue While
                 Dim message = Encoding.UTF8.GetString(buffer, 0, bytesRead)
                 '--- Drop a byte-identical send already heard in the recent window (often arrives twice
@@ -225,7 +225,7 @@ Public Class NetworkManager
                 If (now - seen).TotalMilliseconds < DUPLICATE_WINDOW_MS Then Return True
             End If
             _recentMessages(message) = now
-            '--- Lines for pruning of expired entries so the cache stays small. ---
+            '--- Prune expired entries so the cache stays small. ---
             If _recentMessages.Count > 256 Then
                 Dim cutoff = now.AddMilliseconds(-DUPLICATE_WINDOW_MS)
                 For Each stale In (From kv In _recentMessages Where kv.Value < cutoff Select kv.Key).ToList()
@@ -239,16 +239,16 @@ Public Class NetworkManager
     ''' <summary>Parses a received message and raises the matching event.</summary>
     Private Sub ParseAndRaiseEvent(ByVal message As String, ByVal fromAddress As Net.IPAddress)
         Try
-            '--- Lines to parse the message structure. ---
+            '--- Parse the message structure. ---
             Dim parts = message.Split("|"c)
             If parts.Length < 2 Then Return
             Dim messageType = parts(0).Trim()
             Dim senderID = parts(1).Trim()
-            '--- Lines to ignore messages sent by this machine. ---
+            '--- Ignore messages sent by this machine. ---
             If senderID = _mySenderID Then Return
-            '--- Lines to select by message type. ---
+            '--- Select by message type. ---
             Select Case messageType
-                '--- Lines to determine EMERGENCY events. ---
+                '--- EMERGENCY events. ---
                 Case "EMERGENCY"
                     If parts.Length < 4 Then Return
                     Dim alertMsg = If(parts.Length > 3 AndAlso Not String.IsNullOrWhiteSpace(parts(3)), parts(3).Trim(), "MEDICAL EMERGENCY")
@@ -259,7 +259,7 @@ Public Class NetworkManager
                         .AlertMessage = alertMsg,
                         .AlertID = alertID
                     })
-                    '--- Lines to determine Emergency CANCEL events. ---
+                    '--- Emergency CANCEL events. ---
                 Case "CANCEL"
                     Dim cancelID = If(parts.Length > 4 AndAlso Not String.IsNullOrWhiteSpace(parts(4)), parts(4).Trim(), senderID)
                     RaiseEvent CancellationReceived(Me, New EmergencyEventArgs() With {
@@ -268,7 +268,7 @@ Public Class NetworkManager
                         .AlertMessage = "",
                         .AlertID = cancelID
                     })
-                    '--- Lines to determine RESPONDING events. ---
+                    '--- RESPONDING events. ---
                 Case "RESPONDING"
                     If parts.Length < 3 Then Return
                     Dim targetSenderID = If(parts.Length > 2, parts(2).Trim(), "")
@@ -278,21 +278,21 @@ Public Class NetworkManager
                         .TargetSenderID = targetSenderID,
                         .ResponderLocation = responderLocation
                     })
-                    '--- Lines to determine HEARTBEAT events. ---
+                    '--- HEARTBEAT events. ---
                 Case "HEARTBEAT"
                     Dim senderLocation = If(parts.Length > 2, parts(2).Trim(), "Unknown")
                     RaiseEvent HeartbeatReceived(Me, New HeartbeatEventArgs() With {
                         .SenderID = senderID,
                         .Location = senderLocation
                     })
-                    '--- Lines for 'RESPONDED' events. ---
+                    '--- 'RESPONDED' events. ---
                 Case "RESPONDED"
-                    Dim disp = If(parts.Length > 2, parts(2).Trim(), "Someone")
+                    Dim responderLocation = If(parts.Length > 2, parts(2).Trim(), "Someone")
                     RaiseEvent RespondedReceived(Me, New HeartbeatEventArgs() With {
                         .SenderID = senderID,
-                        .Location = disp
+                        .Location = responderLocation
                     })
-                    '--- Lines for a: Query which machines have a Licence. ---
+                    '--- A query for which machines have a Licence. ---
                 Case "LICENCE_QUERY"
                     RaiseEvent LicenceQueryReceived(Me, senderID)
                 Case "ASSIST"
@@ -325,7 +325,7 @@ Public Class NetworkManager
                         .SenderID = senderID,
                         .RequestID = parts(2).Trim()
                     })
-                    '--- Lines for 'PEER_HELLO': a VPN peer's greeting. Record it so it gets our unicast
+                    '--- 'PEER_HELLO': a VPN peer's greeting. Record it so it gets our unicast
                     '    messages going forward. Only acted on while VPN allowance is on, and only
                     '    for an IPv4 sender (the VPN guard is IPv4-only). ---
                 Case "PEER_HELLO"
@@ -335,7 +335,7 @@ Public Class NetworkManager
                             _learnedPeers(fromAddress.ToString()) = DateTime.UtcNow
                         End SyncLock
                     End If
-                    '--- Lines for a: Licence offer (another machine holds a Licence this machine can use). ---
+                    '--- A Licence offer (another machine holds a Licence this machine can use). ---
                 Case "LICENCE_OFFER"
                     If parts.Length >= 5 Then
                         RaiseEvent LicenceOfferReceived(Me, New LicenceOfferEventArgs() With {
@@ -347,7 +347,7 @@ Public Class NetworkManager
                         })
                     End If
             End Select
-            '--- Lines for exception-handling. ---
+            '--- Exception handling. ---
         Catch
         End Try
     End Sub
@@ -365,14 +365,14 @@ Public Class NetworkManager
         BroadcastMessage($"RESPONDING|{responderID}|{targetSenderID}|{responderLocation}")
     End Sub
 
-    '--- Lines for the UDP HEARTBEAT sender. ---
+    '--- The UDP HEARTBEAT sender. ---
     Public Sub SendHeartbeat(ByVal senderID As String, ByVal location As String)
         If _suspended Then Return
-        '--- Lines for a: Broadcasts the Heartbeat to all, including any unicast VPN peers. ---
+        '--- Broadcasts the Heartbeat to all, including any unicast VPN peers. ---
         RefreshHostPeersIfDue()
         BroadcastMessage($"HEARTBEAT|{senderID}|{location}")
 
-        '--- Lines for a: Greet each configured peer with a unicast 'Hello'. ---
+        '--- Greet each configured peer with a unicast 'Hello'. ---
         If _allowVpn Then
             Dim hello = Encoding.UTF8.GetBytes($"PEER_HELLO|{senderID}")
             Try
@@ -390,7 +390,7 @@ Public Class NetworkManager
     End Sub
 
     '#Region "VPN guard (child-site allowance)"
-    '--- Lines to set the centrally-distributed child-site peer list. Each entry may be a literal IP or a
+    '--- Sets the centrally-distributed child-site peer list. Each entry may be a literal IP or a
     '    host name. ---
     Public Sub SetPeers(ByVal spec As String)
         Dim literals As New List(Of Net.IPAddress)()
@@ -417,7 +417,7 @@ Public Class NetworkManager
         RefreshHostPeersIfDue()
     End Sub
 
-    '--- Lines to set the peers discovered from the ElveNix Server. ---
+    '--- Sets the peers discovered from the ElveNix Server. ---
     Public Sub SetServerPeers(ByVal csv As String)
         '--- Excludes this machine's own network addresses. ---
         Dim own As New HashSet(Of String)(LocalAddressList().Split({","c}, StringSplitOptions.RemoveEmptyEntries))
@@ -559,7 +559,7 @@ Public Class NetworkManager
     '--- Broadcasts this machine's Licence key (masked and in full) so another machine can activate with it. ---
     Public Sub SendLicenceOffer(ByVal senderID As String, ByVal licenceKey As String, ByVal siteName As String,
                                 Optional ByVal location As String = "")
-        '--- Lines to build the masked key for display; the full key follows later in the message so it
+        '--- Build the masked key for display; the full key follows later in the message so it
         '    can be directly activated. ---
         Dim fullKey = (If(licenceKey, "")).Trim()
         Dim maskedKey As String =
@@ -579,10 +579,10 @@ Public Class NetworkManager
             Using sender = New UdpClient()
                 sender.EnableBroadcast = True
                 Dim bytes = Encoding.UTF8.GetBytes(message)
-                '--- Lines for the global broadcast. ---
+                '--- The global broadcast. ---
                 If _allowVpn Then sender.Send(bytes, bytes.Length, BROADCAST_IP, UDP_PORT)
 
-                '--- Lines to directed-broadcast to each subnet, because ElveNix Desktop can live on a private
+                '--- Directed-broadcast to each subnet, because ElveNix Desktop can live on a private
                 '    LAN split across subnets (e.g. 10.10.36.x sending to 10.10.96.x). Each send is sourced
                 '    from that subnet's own address so Windows routes it out the correct interface, and
                 '    duplicates are dropped downstream so each user still sees one alert. ---
@@ -596,7 +596,7 @@ Public Class NetworkManager
                     End Try
                 Next
 
-                '--- Lines for unicast to VPN peers (once the user's VPN allowance is on). ---
+                '--- Unicast to VPN peers (once the user's VPN allowance is on). ---
                 For Each target In UnicastTargets()
                     Try
                         sender.Send(bytes, bytes.Length, New IPEndPoint(target, UDP_PORT))
@@ -654,7 +654,7 @@ Public Class NetworkManager
         Return targets
     End Function
 
-    'Lines for any adapter name or description containing a known VPN marker. ---
+    'Any adapter name or description containing a known VPN marker. ---
     Private Shared ReadOnly VpnMarkers As String() = {
         "vpn", "tap-windows", "tap-win32", "wintun", "wireguard", "openvpn", "tailscale",
         "zerotier", "hamachi", "nordlynx", "anyconnect", "globalprotect", "pangp", "fortinet",
