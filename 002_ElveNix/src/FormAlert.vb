@@ -92,8 +92,6 @@ Public Class FormAlert
         StartAudio(audioFilePath)
     End Sub
 
-    ' MAIN IDEA is the control center for creating the form control
-
     Private Sub BuildControls(location As String, alertMessage As String)
 
         ' ── Form base ────────────────────────────────────────────────────────
@@ -191,12 +189,12 @@ Public Class FormAlert
         Controls.Add(_lblAllClearTime)
 
         ' ── Horizontal divider ───────────────────────────────────────────────
-        Dim lineButtons As New Label() With {
+        Dim divider As New Label() With {
             .BorderStyle = BorderStyle.Fixed3D,
             .Size = New System.Drawing.Size(580, 2),
             .Location = New System.Drawing.Point(30, 335)
         }
-        Controls.Add(lineButtons)
+        Controls.Add(divider)
 
         ' ── Button 1: "I WILL RESPOND" (white button, orange text) ───────────
         _btnRespond = New Button() With {
@@ -241,7 +239,7 @@ Public Class FormAlert
 
     End Sub
 
-    ' ── Button 1 handler call to EventHandler -> "I WILL RESPOND" ───────────────────────────────────
+    ' ── "I WILL RESPOND" handler ──────────────────────────────────────────────
 
     Private Sub OnRespondClicked(sender As Object, e As EventArgs)
 
@@ -258,10 +256,7 @@ Public Class FormAlert
     Public Sub TransitionToResponding()
         ' If any transition has already run, this one does nothing, so the buttons it adds never
         ' appear twice.
-        If (IsResolved) Then
-
-            Return
-        End If
+        If IsResolved Then Return
         IsResolved = True
         StopAudio()
 
@@ -282,7 +277,7 @@ Public Class FormAlert
 
         ' Shown in the slot above the divider that was hidden until now, with the wall-clock time
         ' of the change.
-        _lblAllClearTime.Text = System.String.Concat("Response confirmed at ", DateTime.Now.ToString("HH:mm:ss"))
+        _lblAllClearTime.Text = "Response confirmed at " & DateTime.Now.ToString("HH:mm:ss")
         _lblAllClearTime.ForeColor = System.Drawing.Color.FromArgb(255, 220, 140)
         _lblAllClearTime.Visible = True
 
@@ -367,13 +362,11 @@ Public Class FormAlert
 
             ' The path is wrapped in quotes so that paths with spaces survive MCI parsing, giving
             ' a command such as open "<path>" alias SM_xxxxxxxx.
-            Dim openCmd As String = System.String.Concat("open ", """", filePath, """", " alias ", _mciAlias)
-            Dim result As Integer = mciSendString(openCmd, Nothing, 0, System.IntPtr.Zero)
+            Dim result As Integer = mciSendString("open """ & filePath & """ alias " & _mciAlias, Nothing, 0, System.IntPtr.Zero)
             ' MCI returns 0 on success. Only then is the aliased device played from position 0
             ' with repeat, which loops it until StopAudio stops it.
             If result = 0 Then
-                Dim playCmd As String = System.String.Concat("play ", _mciAlias, " from 0 repeat")
-                mciSendString(playCmd, Nothing, 0, System.IntPtr.Zero)
+                mciSendString("play " & _mciAlias & " from 0 repeat", Nothing, 0, System.IntPtr.Zero)
                 ' Tells StopAudio that an MCI device is open and must be stopped and closed.
                 _usingMci = True
 
@@ -422,10 +415,8 @@ Public Class FormAlert
 
         ' The device is stopped first and then closed, which releases the alias this form opened.
         If _usingMci Then
-            Dim stopCmd As String = System.String.Concat("stop ", _mciAlias)
-            Dim closeCmd As String = System.String.Concat("close ", _mciAlias)
-            mciSendString(stopCmd, Nothing, 0, System.IntPtr.Zero)
-            mciSendString(closeCmd, Nothing, 0, System.IntPtr.Zero)
+            mciSendString("stop " & _mciAlias, Nothing, 0, System.IntPtr.Zero)
+            mciSendString("close " & _mciAlias, Nothing, 0, System.IntPtr.Zero)
             _usingMci = False
         End If
 
@@ -438,10 +429,7 @@ Public Class FormAlert
 
     Public Sub TransitionToAllClear(location As String)
         ' Same first-transition-wins guard as TransitionToResponding.
-        If (IsResolved) Then
-
-            Return
-        End If
+        If IsResolved Then Return
         IsResolved = True
         StopAudio()
 
@@ -458,7 +446,7 @@ Public Class FormAlert
         _lblTitle.ForeColor = System.Drawing.Color.White
         _lblTitle.Font = New System.Drawing.Font("Segoe UI", 20, FontStyle.Bold)
         ' The location text is rebuilt from the argument and replaces what the constructor showed.
-        _lblLocation.Text = System.String.Concat("📍  ", location)
+        _lblLocation.Text = "📍  " & location
         _lblLocation.ForeColor = System.Drawing.Color.FromArgb(26, 92, 50)
         _lblMessage.Text =
             "The emergency at this location has been dealt with." & vbCrLf &
@@ -466,7 +454,7 @@ Public Class FormAlert
         _lblMessage.ForeColor = System.Drawing.Color.FromArgb(45, 122, 72)
 
         ' Show clear timestamp
-        _lblAllClearTime.Text = System.String.Concat("All clear confirmed at ", DateTime.Now.ToString("HH:mm:ss"))
+        _lblAllClearTime.Text = "All clear confirmed at " & DateTime.Now.ToString("HH:mm:ss")
         _lblAllClearTime.ForeColor = System.Drawing.Color.FromArgb(74, 158, 104)
         _lblAllClearTime.Visible = True
 
@@ -520,9 +508,9 @@ Public Class FormAlert
         _lblTitle.Font = New System.Drawing.Font("Segoe UI", 20, FontStyle.Bold)
         _lblLocation.ForeColor = System.Drawing.Color.White
         ' Names the responder's location, for example "Ward 3" becomes "Ward 3 is on their way."
-        _lblMessage.Text = System.String.Concat(responderLocation, " is on their way.")
+        _lblMessage.Text = responderLocation & " is on their way."
         _lblMessage.ForeColor = System.Drawing.Color.White
-        _lblAllClearTime.Text = System.String.Concat("Response confirmed at ", DateTime.Now.ToString("HH:mm:ss"))
+        _lblAllClearTime.Text = "Response confirmed at " & DateTime.Now.ToString("HH:mm:ss")
         _lblAllClearTime.ForeColor = System.Drawing.Color.FromArgb(255, 220, 140)
         _lblAllClearTime.Visible = True
 
