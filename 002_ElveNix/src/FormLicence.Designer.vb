@@ -3,7 +3,7 @@ Partial Class FormLicence
 
     Private _txtKey As TextBox
     Private _btnActivate As Button
-    Private _btnTrial As Button
+    Private _btnBuy As Button
     Private _btnFind As Button
     Private _lblStatus As Label
     Private _lblSpinner As Label

@@ -167,21 +167,21 @@ Public Class FormLicence
         _pnlMain.Controls.Add(lblFindHint)
 
         ' Buy button
-        _btnTrial                                  = New Button()
-        _btnTrial.Text                             = "Buy ElveNix at shop.example →"
-        _btnTrial.Location                         = New Point(40, 404)
-        _btnTrial.Size                             = New Size(440, 36)
-        _btnTrial.Font                             = New Font("Segoe UI", 10)
-        _btnTrial.BackColor                        = Color.FromArgb(245, 247, 249)
-        _btnTrial.ForeColor                        = _brandDark
-        _btnTrial.FlatStyle                        = FlatStyle.Flat
-        _btnTrial.FlatAppearance.BorderColor       = _brandLight
-        _btnTrial.FlatAppearance.BorderSize        = 1
-        _btnTrial.Cursor                           = Cursors.Hand
+        _btnBuy                                    = New Button()
+        _btnBuy.Text                               = "Buy ElveNix at shop.example →"
+        _btnBuy.Location                           = New Point(40, 404)
+        _btnBuy.Size                               = New Size(440, 36)
+        _btnBuy.Font                               = New Font("Segoe UI", 10)
+        _btnBuy.BackColor                          = Color.FromArgb(245, 247, 249)
+        _btnBuy.ForeColor                          = _brandDark
+        _btnBuy.FlatStyle                          = FlatStyle.Flat
+        _btnBuy.FlatAppearance.BorderColor         = _brandLight
+        _btnBuy.FlatAppearance.BorderSize          = 1
+        _btnBuy.Cursor                             = Cursors.Hand
         ' UseShellExecute must be True on .NET for a URL to open in the default browser; otherwise
         ' Process.Start treats the URL as a file to execute.
-        AddHandler _btnTrial.Click, Sub() Process.Start(New ProcessStartInfo("https://shop.example/pricing") With {.UseShellExecute = True})
-        _pnlMain.Controls.Add(_btnTrial)
+        AddHandler _btnBuy.Click, Sub() Process.Start(New ProcessStartInfo("https://shop.example/pricing") With {.UseShellExecute = True})
+        _pnlMain.Controls.Add(_btnBuy)
 
         ' Default button
         Me.AcceptButton = _btnActivate
