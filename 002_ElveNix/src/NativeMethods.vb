@@ -3,11 +3,10 @@
 Class NativeMethods
 
     <Runtime.InteropServices.DllImport("winmm.dll")>
-    Friend Shared Function mciSendString(
-                ByVal command As String,
-     ByVal returnValue As Text.StringBuilder,
-   ByVal returnLength As Integer,
-            ByVal callback As IntPtr) As Integer
+    Friend Shared Function mciSendString(ByVal command As String,
+                                         ByVal returnValue As Text.StringBuilder,
+                                         ByVal returnLength As Integer,
+                                         ByVal callback As IntPtr) As Integer
     End Function
 
 End Class

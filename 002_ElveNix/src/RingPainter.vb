@@ -60,7 +60,7 @@ Friend NotInheritable Class RingPainter
         Dim g As New Geo
         ' Diameters under 40 are treated as 40, so every size has a floor. For d = 200: R0 100,
         ' Gap 7, Th 20, RMid 117, ROut 127, GlowW 16, LabelGap 6, BigPx 22, SmallPx 14.
-        Dim dd As Single = CType(Math.Max(40, d), Single)
+        Dim dd As Single = Math.Max(40, d)
         g.R0 = dd / 2.0F
         g.Gap = Math.Max(4.0F, dd * 0.035F)
         g.Th = Math.Max(7.0F, dd * 0.1F) : g.RMid = g.R0 + g.Gap + g.Th / 2.0F : g.ROut = g.R0 + g.Gap + g.Th : g.GlowW = Math.Max(5.0F, g.Th * 0.8F)
@@ -240,7 +240,7 @@ Friend NotInheritable Class RingPainter
                 ' Ascents are converted from font design units to pixels. The label is raised by
                 ' its own ascent so its baseline sits on the reading's baseline at bigT + bigA.
                 ' The reading and label are centred together through labX.
-                Dim bigA As Single = CType(g.BigPx * ff.GetCellAscent(FontStyle.Bold) / ff.GetEmHeight(FontStyle.Bold), Single), sLabA As Single = CType(sLabF.Size * ff.GetCellAscent(FontStyle.Regular) / ff.GetEmHeight(FontStyle.Regular), Single), bigT As Single = bR.Top + hrH, labL As Single = bigT + bigA, labX As Single = cx - (bigW + labW) / 2.0F, txtC As Color = If(c.Paused, ScaleTxt, If(wd.Over, ScaleOver, TextCol))
+                Dim bigA As Single = g.BigPx * ff.GetCellAscent(FontStyle.Bold) / ff.GetEmHeight(FontStyle.Bold), sLabA As Single = sLabF.Size * ff.GetCellAscent(FontStyle.Regular) / ff.GetEmHeight(FontStyle.Regular), bigT As Single = bR.Top + hrH, labL As Single = bigT + bigA, labX As Single = cx - (bigW + labW) / 2.0F, txtC As Color = If(c.Paused, ScaleTxt, If(wd.Over, ScaleOver, TextCol))
                 Using tb As New SolidBrush(txtC), ts As New SolidBrush(ScaleTxt)
                     gr.DrawString(sBig, bigFont, tb, labX, bigT, fmt)
                     If sLab <> "" Then gr.DrawString(sLab, sLabF, ts, labX + bigW, labL - sLabA, fmt)
